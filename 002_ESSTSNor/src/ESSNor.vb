@@ -129,6 +129,7 @@ End Class
     End Sub
 
     Private Sub ESSNor_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+        If nfont Is Nothing Then Exit Sub
         Dim gphic As System.Drawing.Graphics = e.Graphics
         If PictureBox1.Visible = True Then e.Graphics.DrawRectangle(New Pen(Color.Black), PictureBox1.Left - 1, PictureBox1.Top - 1, PictureBox1.Width + 1, PictureBox1.Height + 1)
         ' With the 32-pixel picture, text starts at 32 + 32/4 = 40 pixels; on a 38-pixel-high
@@ -222,6 +223,7 @@ End Class
                         PictureBox1.Tag = DisplayItem(index)
                         PictureBox1.Visible = True
                     Else
+                        PictureBox1.Tag = DisplayItem(index)
                         PictureBox1.Visible = False
                     End If
                 Else
