@@ -131,11 +131,13 @@ End Class
     Private Sub ESSNor_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         If nfont Is Nothing Then Exit Sub
         Dim gphic As System.Drawing.Graphics = e.Graphics
-        If PictureBox1.Visible = True Then e.Graphics.DrawRectangle(New Pen(Color.Black), PictureBox1.Left - 1, PictureBox1.Top - 1, PictureBox1.Width + 1, PictureBox1.Height + 1)
-        ' With the 32-pixel picture, text starts at 32 + 32/4 = 40 pixels; on a 38-pixel-high
-        ' panel the title sits at 4 and the message at 19.
-        gphic.DrawString(CTitle, nfont, New SolidBrush(fontColor), PictureBox1.Width + (PictureBox1.Width / 4), Me.Height / 9.5)
-        gphic.DrawString(CMessage, nfont, New SolidBrush(fontColor), PictureBox1.Width + (PictureBox1.Width / 4), Me.Height / 2)
+        Using blackpen As New Pen(Color.Black), textbrush As New SolidBrush(fontColor)
+            If PictureBox1.Visible = True Then e.Graphics.DrawRectangle(blackpen, PictureBox1.Left - 1, PictureBox1.Top - 1, PictureBox1.Width + 1, PictureBox1.Height + 1)
+            ' With the 32-pixel picture, text starts at 32 + 32/4 = 40 pixels; on a 38-pixel-high
+            ' panel the title sits at 4 and the message at 19.
+            gphic.DrawString(CTitle, nfont, textbrush, PictureBox1.Width + (PictureBox1.Width / 4), Me.Height / 9.5)
+            gphic.DrawString(CMessage, nfont, textbrush, PictureBox1.Width + (PictureBox1.Width / 4), Me.Height / 2)
+        End Using
         gphic.Dispose()
     End Sub
 
@@ -146,9 +148,12 @@ End Class
         If Not Loaded Then
             Timer1.Enabled = False
             Loaded = True
-            ReadDefault()
-            DisplayDefault()
-            ReadProfile()
+            Try
+                ReadDefault()
+                DisplayDefault()
+                ReadProfile()
+            Catch ex As Exception
+            End Try
             Timer1.Interval = 1000
             Timer1.Enabled = True
         Else
@@ -200,7 +205,7 @@ End Class
             End If
 
         Catch ex As Exception
-
+            Timer1.Enabled = True
         End Try
  
     End Sub
@@ -246,7 +251,10 @@ End Class
             Timer2.Enabled = False
             ChkFolder()
         Else
-            DisplayItemLoop(SofarDisplay)
+            Try
+                DisplayItemLoop(SofarDisplay)
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 

@@ -82,6 +82,11 @@ Public Class ESSNorTests
         Notify("Refresh")
     End Sub
 
+    ' A profile line that decodes to too few fields.
+    Private Sub MalformedRecord()
+        File.AppendAllText(AppPath & "HContactv2.dat", "x" & vbCrLf)
+    End Sub
+
     Private Sub Notify(ByVal key As String)
         File.WriteAllText(Path.Combine(TempFolder, key & ".dat"), "")
     End Sub
@@ -133,6 +138,7 @@ Public Class ESSNorTests
         Settings("Ess SMS", "", "0")
         Contact("alice", "Alice", Picture)
         Contact("carol", "Carol", "")
+        MalformedRecord()
         Start()
         Notify("alice")
         Notify("carol")
@@ -143,6 +149,27 @@ Public Class ESSNorTests
         Assert.False(PictureBox.Visible)
         File.Delete(Path.Combine(TempFolder, "alice.dat"))
         File.Delete(Path.Combine(TempFolder, "carol.dat"))
+        Assert.True(WaitFor(Function() Shown("CTitle") = "Ess SMS"))
+    End Sub
+
+    <Fact>
+    Public Sub UnreadablePictureInTurnKeepsCycling()
+        Settings("Ess SMS", "", "0")
+        For Each key As String In {"ann", "ben"}
+            File.Copy(Picture, AppPath & key & ".png")
+            Contact(key, key, AppPath & key & ".png")
+        Next
+        Start()
+        Notify("ann")
+        Notify("ben")
+        Assert.True(WaitFor(Function() Not Queued("Refresh")))
+        ' The rescan shows the folder's first file; the second is shown in turn by Timer2.
+        Dim keys() As String = Array.ConvertAll(Directory.GetFiles(TempFolder, "*.dat"), AddressOf Path.GetFileNameWithoutExtension)
+        File.WriteAllText(AppPath & keys(1) & ".png", "not a picture")
+        WaitFor(Function() False, 3)
+        Assert.Equal(keys(0), Shown("CTitle"))
+        File.Delete(Path.Combine(TempFolder, keys(1) & ".dat"))
+        Item.Tap()
         Assert.True(WaitFor(Function() Shown("CTitle") = "Ess SMS"))
     End Sub
 
@@ -167,6 +194,7 @@ Public Class ESSNorTests
         Settings("Ess SMS", "", "0")
         Start()
         Contact("dave", "Dave", "")
+        MalformedRecord()
         Settings("Ess SMS 2", "", "1")
         Assert.True(WaitFor(Function() Shown("CTitle") = "Ess SMS 2"))
         Assert.Equal(Color.Black, Shown("fontColor"))
