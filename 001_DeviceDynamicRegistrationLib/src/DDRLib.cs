@@ -329,9 +329,9 @@ namespace DeviceDynamicRegistrationLib
             private int _index;
             private RPNExpression _rpnExpression;
 
-            public RPNEnumerator(RPNExpression rnpExpression)
+            public RPNEnumerator(RPNExpression rpnExpression)
             {
-                this._rpnExpression = rnpExpression;
+                this._rpnExpression = rpnExpression;
                 this._index = -1;
             }
 
@@ -355,18 +355,18 @@ namespace DeviceDynamicRegistrationLib
 
         private RPNValue[] getAtoms(string[] sAtoms)
         {
-            List<RPNValue> arrayList = new List<RPNValue>();
+            List<RPNValue> atoms = new List<RPNValue>();
 
             foreach (string atom in sAtoms)
             {
                 if (IsOperand(atom))
-                    arrayList.Add(new RPNValue(atom, RPNValueType.OPERAND));
+                    atoms.Add(new RPNValue(atom, RPNValueType.OPERAND));
                 else
                     if (IsOperation(atom))
-                     arrayList.Add(new RPNValue(atom, RPNValueType.OPERATION));
+                     atoms.Add(new RPNValue(atom, RPNValueType.OPERATION));
             }
 
-            return arrayList.ToArray();
+            return atoms.ToArray();
         }
 
 
