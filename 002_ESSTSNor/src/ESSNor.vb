@@ -8,8 +8,8 @@ End Class
 <TodayScreenItemAttribute("My First Today Screen Item")> Public Class ESSNor
     Inherits System.Windows.Forms.UserControl
 
-    Dim tempfolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData).ToString + "\ESSTemp\"
-    Dim HideXmlFile As String
+    Dim tempfolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\ESSTemp\"
+    Dim HideContactFile As String
     Dim AppPath As String
     Dim DTitle As String
     Dim Dmessage As String
@@ -40,7 +40,7 @@ End Class
         Dim rekey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\EZSSMS\", False)
         AppPath = rekey.GetValue("AppPath")
         ' AppPath must end with a path separator because the file name is appended directly.
-        HideXmlFile = AppPath + "HContactv2.dat"
+        HideContactFile = AppPath + "HContactv2.dat"
         DTitle = rekey.GetValue("Title")
         Dmessage = rekey.GetValue("Message")
         DPicPath = rekey.GetValue("Image")
@@ -55,14 +55,14 @@ End Class
         rekey = Nothing
     End Sub
     Private Sub ReadProfile()
-        If File.Exists(HideXmlFile) Then
+        If File.Exists(HideContactFile) Then
             Dim buffer As String
             Dim encrypted As String
-            Dim readprofile1 As System.IO.StreamReader = New System.IO.StreamReader(HideXmlFile)
+            Dim profileReader As System.IO.StreamReader = New System.IO.StreamReader(HideContactFile)
             ' Clearing first keeps a reload from duplicating records.
             HiderecordList.Clear()
             Do
-                encrypted = readprofile1.ReadLine
+                encrypted = profileReader.ReadLine
                 ' ReadLine returns Nothing at end of file, which compares equal to "" here, so
                 ' neither it nor blank lines are parsed.
                 If encrypted <> "" Then
@@ -72,14 +72,14 @@ End Class
                     ' 11 are used.
                     Dim str() As String = Split(buffer, "!@#")
                     retrievevar.ContactPhone = str(1)
-                    retrievevar.ImagePath = str(5) 'picture path filed
+                    retrievevar.ImagePath = str(5) 'picture path field
                     retrievevar.Message = str(6)
                     retrievevar.Title = str(11)
                     HiderecordList.Add(retrievevar)
                 End If
             Loop Until encrypted Is Nothing
-            readprofile1.Close()
-            readprofile1 = Nothing
+            profileReader.Close()
+            profileReader = Nothing
         End If
     End Sub
     Private Sub DisplayDefault()
@@ -119,7 +119,7 @@ End Class
             Timer1.Enabled = False
             If File.Exists(tempfolder & PictureBox1.Tag & ".dat") Then
                 File.Delete(tempfolder & PictureBox1.Tag & ".dat")
-                PictureBox1.Tag = "" : 
+                PictureBox1.Tag = ""
             End If
 
             Displayingdefault = False
@@ -143,7 +143,7 @@ End Class
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         ' The first tick loads settings and then drops the interval to 1000 ms for polling.
-        ' ReadDefault must run first because it sets HideXmlFile and the default values used by
+        ' ReadDefault must run first because it sets HideContactFile and the default values used by
         ' the next two calls.
         If Not Loaded Then
             Timer1.Enabled = False
