@@ -1,9 +1,6 @@
 Imports System.IO
 Imports Microsoft.Win32
 Imports ESSWTS
-Public Class PlaceholderHost
-
-End Class
 
 <TodayScreenItemAttribute("My First Today Screen Item")> Public Class ESSNor
     Inherits System.Windows.Forms.UserControl
